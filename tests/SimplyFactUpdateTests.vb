@@ -36,12 +36,13 @@ Public Class SimplyFactUpdateTests
     Public Sub CheckForUpdate_StopsAtTheRegistrationCheck(ByVal hash As String, ByVal expected As String)
         WriteSettings(If(hash Is Nothing, Nothing, New Dictionary(Of String, String) From {{"DownloadUrl", "file:///nowhere/"}, {"hash", hash}}))
         Dim installEnabled As Boolean = True
-        Dim texts As List(Of String) = Run(Sub()
-                                               Using window As SimplyFactUpdate = ShowWindow()
-                                                   ButtonOf(window, "btnCheckUpdate").PerformClick()
-                                                   installEnabled = ButtonOf(window, "btnInstall").Enabled
-                                               End Using
-                                           End Sub)
+        Dim texts As List(Of String) = Run(
+            Sub()
+                Using window As SimplyFactUpdate = ShowWindow()
+                    ButtonOf(window, "btnCheckUpdate").PerformClick()
+                    installEnabled = ButtonOf(window, "btnInstall").Enabled
+                End Using
+            End Sub)
         Assert.StartsWith(expected, texts(0))
         Assert.False(installEnabled)
     End Sub
@@ -50,12 +51,13 @@ Public Class SimplyFactUpdateTests
     Public Sub UnattendedStart_ChecksWithoutTheButton()
         WriteSettings(New Dictionary(Of String, String) From {{"DownloadUrl", "file:///nowhere/"}, {"hash", ""}})
         Dim checkEnabled As Boolean = True
-        Dim texts As List(Of String) = Run(Sub()
-                                               Using window As SimplyFactUpdate = ShowWindow()
-                                                   window.StartMe({"SimplyFactUpdater.exe", "true"})
-                                                   checkEnabled = ButtonOf(window, "btnCheckUpdate").Enabled
-                                               End Using
-                                           End Sub)
+        Dim texts As List(Of String) = Run(
+            Sub()
+                Using window As SimplyFactUpdate = ShowWindow()
+                    window.StartMe({"SimplyFactUpdater.exe", "true"})
+                    checkEnabled = ButtonOf(window, "btnCheckUpdate").Enabled
+                End Using
+            End Sub)
         Assert.False(checkEnabled)
         Assert.StartsWith("Unregistered version, ", texts(0))
     End Sub
@@ -71,12 +73,13 @@ Public Class SimplyFactUpdateTests
             {"Encrypted", "0"}, {"LastUpdateDate", "2020-01-01"}})
         Dim lastModified As New Date(2026, 12, 1, 8, 30, 0)
         Dim window As SimplyFactUpdate = Nothing
-        Dim texts As List(Of String) = Run(Sub()
-                                               window = ShowWindow()
-                                               CallMember(window, "ReadRegistry")
-                                               SetField(window, "_dLastMod", lastModified) ' as Check for update sets it
-                                               CallMember(window, "doInstall")
-                                           End Sub)
+        Dim texts As List(Of String) = Run(
+            Sub()
+                window = ShowWindow()
+                CallMember(window, "ReadRegistry")
+                SetField(window, "_dLastMod", lastModified) ' as Check for update sets it
+                CallMember(window, "doInstall")
+            End Sub)
         Assert.Equal("readme.txt", File.ReadAllText(Path.Combine(installPath, "readme.txt")))
         Assert.Equal("sub/data.txt", File.ReadAllText(Path.Combine(installPath, "sub", "data.txt")))
         Using key As RegistryKey = Registry.CurrentUser.OpenSubKey(SettingsKey)
