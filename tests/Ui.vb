@@ -20,30 +20,37 @@ Friend Module Ui
         Dim failure As Exception = Nothing
         Dim worker As New Thread(
             Sub()
-                Using dismiss As New System.Windows.Forms.Timer() With {.Interval = 100}
-                    AddHandler dismiss.Tick, Sub() CloseMessageBoxes(texts)
-                    dismiss.Start()
-                    Try
-                        body()
-                    Catch ex As Exception
-                        failure = ex
-                    End Try
-                End Using
+                Try
+                    body()
+                Catch ex As Exception
+                    failure = ex
+                End Try
             End Sub)
         worker.SetApartmentState(ApartmentState.STA)
-        worker.Start()
-        If Not worker.Join(60000) Then Throw New TimeoutException("The window thread did not finish; message boxes: " & String.Join(" | ", texts))
+        worker.IsBackground = True ' a window that hangs fails its test, not the run
+        Using dismiss As New System.Threading.Timer(Sub() CloseMessageBoxes(texts), Nothing, 100, 100)
+            worker.Start()
+            worker.Join(60000)
+        End Using
+        If worker.IsAlive Then Throw New TimeoutException("The window thread did not finish; message boxes: " & String.Join(" | ", texts))
         If failure IsNot Nothing Then Throw New Exception("The window thread failed", failure)
         Return texts
     End Function
 
+    ''' <summary>Runs on a timer's thread: each box is closed on its own thread, as the download shows its boxes on another.</summary>
     Private Sub CloseMessageBoxes(ByVal texts As List(Of String))
-        For Each box As Form In New List(Of Form)(Application.OpenForms.Cast(Of Form)())
-            If box.GetType().Name = "MessageBoxForm" Then
-                texts.Add(CStr(box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box)))
-                box.Close()
-            End If
-        Next
+        SyncLock texts
+            Try
+                For Each box As Form In New List(Of Form)(Application.OpenForms.Cast(Of Form)())
+                    If box.GetType().Name = "MessageBoxForm" AndAlso box.Tag Is Nothing AndAlso box.IsHandleCreated Then
+                        box.BeginInvoke(New MethodInvoker(AddressOf box.Close))
+                        box.Tag = "closing"
+                        texts.Add(CStr(box.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(box)))
+                    End If
+                Next
+            Catch ex As InvalidOperationException ' a form opened or closed meanwhile: the next tick sees it
+            End Try
+        End SyncLock
     End Sub
 
     ''' <summary>Shows a new updater window, as the program's start does, and lets it load.</summary>
