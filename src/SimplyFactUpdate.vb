@@ -262,6 +262,8 @@ Public Class SimplyFactUpdate
             Me.Unzip(sNewFilePath, sTempDirectory)
         Catch ex As Exception
             MessageBox.Show("unzip error: " & ex.Message)
+            m_stillBusy = False
+            Exit Sub
         End Try
         Try
             Me.MoveFiles(sTempDirectory, _sInstallPath)
@@ -287,6 +289,8 @@ Public Class SimplyFactUpdate
 
         Catch ex As Exception
             MsgBox("move error: " & ex.Message)
+            m_stillBusy = False
+            Exit Sub
         End Try
 
 
@@ -518,6 +522,7 @@ Public Class SimplyFactUpdate
 
         Catch ex As Exception
             MsgBox(ex.Message)
+            m_stillBusy = False
         End Try
 
     End Sub
@@ -562,7 +567,7 @@ Public Class SimplyFactUpdate
             oEncFile.Close()
 
         Catch ex As Exception
-            MsgBox(ex.Message)
+            Throw
         End Try
 
     End Sub
@@ -689,6 +694,7 @@ Public Class SimplyFactUpdate
                     Call FolderCopy(subDir.FullName, Path.Combine(DestDir.FullName, subDir.Name), Overwrite)
                 Catch ex As Exception
                     MessageBox.Show("FolderCopy error: " + ex.Message)
+                    Throw
                 End Try
             Next
         Else
