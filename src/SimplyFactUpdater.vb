@@ -101,7 +101,7 @@ Public Class cEncrypt
             Decrypt = encoding.GetString(ms.ToArray)
 
         Catch ex As Exception
-            Decrypt = ex.Message
+            Throw
         End Try
 
     End Function

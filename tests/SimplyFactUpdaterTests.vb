@@ -10,6 +10,7 @@ Public Class SimplyFactUpdaterTests
         Dim encrypted As String = New cEncrypt(text).ExitPass
         Assert.NotEqual(text, encrypted)
         Assert.Equal(text, cEncrypt.DecryptText(encrypted))
+        Assert.ThrowsAny(Of Exception)(Function() cEncrypt.DecryptText("not base64!"))
     End Sub
 
     <Fact>
