@@ -163,7 +163,7 @@ Public Class FileCopy
             DoMessage("Copying " & copyItem.Source & " to " & copyItem.Dest)
 
             UpdateProgress(CInt(((x + 1) / Files.Count) * 100))
-            File.Copy(copyItem.Source, copyItem.Dest)
+            File.Copy(copyItem.Source, copyItem.Dest, True)
         Next
     End Sub
 
@@ -197,6 +197,8 @@ Public Class FileCopy
     Public Sub Copy(ByVal src As String, ByVal dest As String)
         Try
             DoMessage("Building work")
+            Directories.Clear()
+            Files.Clear()
             PrepareInfo(src, dest)
 
             DoMessage("There are " & CType(Directories.Count, String) & " directories being created")

@@ -31,6 +31,10 @@ Public Class SimplyFactUpdaterTests
         Assert.Equal("b", File.ReadAllText(Path.Combine(destination, "sub", "b.txt")))
         Assert.Equal(100, progress(progress.Count - 1))
         Assert.Equal("Complete", messages(messages.Count - 1))
+
+        File.WriteAllText(Path.Combine(source, "a.txt"), "a, once more")
+        Assert.Empty(Run(Sub() Call New FileCopy().Copy(source, destination)))
+        Assert.Equal("a, once more", File.ReadAllText(Path.Combine(destination, "a.txt")))
     End Sub
 
 End Class
