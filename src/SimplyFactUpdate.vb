@@ -604,9 +604,9 @@ Public Class SimplyFactUpdate
 
                 Dim progressValInvoker As New ProgressValInvoke(AddressOf ProgressVal)
 
-                Me.Invoke(progressValInvoker, 1)
+                Me.Invoke(progressValInvoker, i + 1)
             Else
-                ProgressBar1.Value = 1
+                ProgressBar1.Value = i + 1
             End If
 
 
