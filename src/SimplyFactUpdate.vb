@@ -714,7 +714,7 @@ Public Class SimplyFactUpdate
         End Try
 
     End Sub
-    Private Sub frmLiveUpdate_exit(ByVal sender As Object, ByVal e As FormClosingEventArgs) Handles Me.FormClosing
+    Private Sub SimplyFactUpdate_FormClosing(ByVal sender As Object, ByVal e As FormClosingEventArgs) Handles Me.FormClosing
         RestartProg()
     End Sub
 
