@@ -303,7 +303,7 @@ Public Class SimplyFactUpdate
             Me.Label1.Text = ""
         End If
         m_stillBusy = False
-        _sUpdateSucces = True
+        _bUpdateSuccess = True
 
     End Sub
 
@@ -705,7 +705,7 @@ Public Class SimplyFactUpdate
 
     Private Sub RestartProg()
         Try
-            If (_sUpdateSucces) Then
+            If _bUpdateSuccess Then
                 MessageBox.Show("Update complete")
             End If
             System.Diagnostics.Process.Start(_sInstallPath & "SimplyFact.exe")
@@ -718,7 +718,7 @@ Public Class SimplyFactUpdate
         RestartProg()
     End Sub
 
-    Private _sUpdateSucces As Boolean = False
+    Private _bUpdateSuccess As Boolean = False
 #Region "validity"
 
     Private Function checkOnValidity() As Boolean
