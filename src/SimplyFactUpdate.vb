@@ -19,7 +19,7 @@ Public Class SimplyFactUpdate
     Public Delegate Sub ProgressMaxInvoke(ByVal max As Long)
     Public Delegate Sub ProgressValInvoke(ByVal val As Long)
     Public Delegate Sub ProgressPlusInvoke(ByVal val As Long)
-    Private Delegate Sub BarInvoker(ByVal KbCount As Integer)
+    Private Delegate Sub BarInvoker(ByVal byteCount As Integer)
 
     Public Sub StartMe(ByVal args As String())
         For Each s As String In args
@@ -512,11 +512,9 @@ Public Class SimplyFactUpdate
 
             _iTotalBytes += iReadSize
             _oFile.Write(_DataBuffer, 0, iReadSize)
-            Dim obj(0) As Object
-            obj(0) = _iTotalBytes
-            Dim arg_DisplayBar_Delegate As New BarInvoker(AddressOf DisplayBar)
+            Dim displayBarInvoker As New BarInvoker(AddressOf DisplayBar)
 
-            Me.Invoke(arg_DisplayBar_Delegate, obj)
+            Me.Invoke(displayBarInvoker, _iTotalBytes)
 
             _oStream.BeginRead(_DataBuffer, 0, 8192, AddressOf AsynDownload, Nothing)
 
