@@ -455,7 +455,7 @@ Public Class SimplyFactUpdate
 
         iByteSize = 2048
 
-        Dim oBytes(2048) As Byte
+        Dim oBytes(iByteSize) As Byte
 
         While True
             iByteRead = oStream.Read(oBytes, 0, iByteSize)
@@ -480,7 +480,7 @@ Public Class SimplyFactUpdate
         _oWebClient.Credentials = New System.Net.NetworkCredential(_sRegistrationKey, _sRegPassword)
         _oStream = _oWebClient.OpenRead(sUrl)
         _oFile = New FileStream(sFilePath, FileMode.Create)
-        _oStream.BeginRead(_DataBuffer, 0, 8192, AddressOf AsynDownload, Nothing)
+        _oStream.BeginRead(_DataBuffer, 0, _DataBuffer.Length, AddressOf AsynDownload, Nothing)
 
     End Sub
 
@@ -516,7 +516,7 @@ Public Class SimplyFactUpdate
 
             Me.Invoke(displayBarInvoker, _iTotalBytes)
 
-            _oStream.BeginRead(_DataBuffer, 0, 8192, AddressOf AsynDownload, Nothing)
+            _oStream.BeginRead(_DataBuffer, 0, _DataBuffer.Length, AddressOf AsynDownload, Nothing)
 
         Catch ex As Exception
             MsgBox(ex.Message)
