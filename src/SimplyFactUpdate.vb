@@ -386,7 +386,7 @@ Public Class SimplyFactUpdate
                 Dim iLen As Long
 
                 oIS = oZip.GetInputStream(oEntry)
-                sNewTempFilePath = sInstallPath & "\" & oEntry.Name.ToString.Replace("/", "\")
+                sNewTempFilePath = sInstallPath & "\" & oEntry.Name.Replace("/", "\")
                 If Not Me.IsInsideFolder(sNewTempFilePath, sInstallPath) Then
                     Continue For
                 End If
@@ -434,7 +434,7 @@ Public Class SimplyFactUpdate
             iIndex = sFilePath.IndexOf("/", iIndex + 1)
 
             Dim sNewFolderPath As String
-            sNewFolderPath = sFolderPath & ("\" & sFolderName.Replace("/", "\"))
+            sNewFolderPath = sFolderPath & "\" & sFolderName.Replace("/", "\")
 
             If Not Directory.Exists(sNewFolderPath) Then
                 Directory.CreateDirectory(sNewFolderPath)
@@ -597,7 +597,7 @@ Public Class SimplyFactUpdate
 
         Dim i As Integer
         For i = 0 To sFilePaths.Length - 1
-            File.Copy(sFilePaths(i), sDestinationPath & ("\" & Path.GetFileName(sFilePaths(i))), True)
+            File.Copy(sFilePaths(i), sDestinationPath & "\" & Path.GetFileName(sFilePaths(i)), True)
             If ProgressBar1.InvokeRequired Then
 
                 Dim progressValInvoker As New ProgressValInvoke(AddressOf ProgressVal)
@@ -634,7 +634,7 @@ Public Class SimplyFactUpdate
             Dim sNewDestination As String
             sNewDestination = sFolders(i).Substring(sSourcePath.Length)
 
-            Call FolderCopy(sFolders(i), sDestinationPath & (sNewDestination), True)
+            Call FolderCopy(sFolders(i), sDestinationPath & sNewDestination, True)
             If ProgressBar1.InvokeRequired Then
 
                 Dim progressValInvoker As New ProgressValInvoke(AddressOf ProgressVal)
