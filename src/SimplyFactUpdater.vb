@@ -169,7 +169,6 @@ Public Class FileCopy
 
     Private Sub PrepareInfo(ByVal src As String, ByVal dest As String)
         Dim sourceInfo As DirectoryInfo
-        Dim sourceFiles() As FileInfo
         Dim dir As CreateDir
         Dim file As CopyFile
 
@@ -178,7 +177,6 @@ Public Class FileCopy
             Directories.Add(dir)
 
             sourceInfo = New DirectoryInfo(src)
-            sourceFiles = sourceInfo.GetFiles()
             For Each f As FileInfo In sourceInfo.GetFiles()
                 file = New CopyFile(f.FullName, dest & "\" & f.Name)
                 Files.Add(file)
@@ -201,8 +199,8 @@ Public Class FileCopy
             Files.Clear()
             PrepareInfo(src, dest)
 
-            DoMessage("There are " & CType(Directories.Count, String) & " directories being created")
-            DoMessage("There are " & CType(Files.Count, String) & " files being copied")
+            DoMessage("There are " & Directories.Count & " directories being created")
+            DoMessage("There are " & Files.Count & " files being copied")
 
             CreateDirectories()
             CopyFiles()
