@@ -363,7 +363,7 @@ Public Class SimplyFactUpdate
     End Sub
 #End Region
 
-    Private Sub Unzip(ByVal sFilePath As String, ByVal sInstallPath As String)
+    Private Sub Unzip(ByVal sFilePath As String, ByVal sDestinationPath As String)
 
         If sFilePath = "" Then Exit Sub
 
@@ -386,11 +386,11 @@ Public Class SimplyFactUpdate
                 Dim iLen As Long
 
                 oIS = oZip.GetInputStream(oEntry)
-                sNewTempFilePath = sInstallPath & "\" & oEntry.Name.Replace("/", "\")
-                If Not Me.IsInsideFolder(sNewTempFilePath, sInstallPath) Then
+                sNewTempFilePath = sDestinationPath & "\" & oEntry.Name.Replace("/", "\")
+                If Not Me.IsInsideFolder(sNewTempFilePath, sDestinationPath) Then
                     Continue For
                 End If
-                Me.MakeFolders(oEntry.Name, sInstallPath)
+                Me.MakeFolders(oEntry.Name, sDestinationPath)
                 iLen = Me.MakeFile(oIS, sNewTempFilePath)
                 If _iContentLength > ProgressBar1.Value + iLen Then
                     If ProgressBar1.InvokeRequired Then
